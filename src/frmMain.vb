@@ -61,6 +61,37 @@ Public Class frmMain
     Private Sub SetSurface(ByVal g(,) As Double)
         f = g
         btnSave.Enabled = True
+        ShowSurface()
+    End Sub
+
+    ''' <summary>
+    ''' Opens a new ImageWindow that shows the current surface as a grey picture: node (i, j) at
+    ''' pixel (i - 1, j - 1), the lowest value black and the highest white.
+    ''' </summary>
+    Private Sub ShowSurface()
+        Dim i, j As Long
+        Dim grey As Integer
+        Dim low As Double = Double.MaxValue
+        Dim high As Double = Double.MinValue
+        For i = 1 To Nx
+            For j = 1 To Ny
+                low = Math.Min(low, f(i, j))
+                high = Math.Max(high, f(i, j))
+            Next
+        Next
+
+        Dim picture As New Bitmap(CInt(Nx), CInt(Ny))
+        For i = 1 To Nx
+            For j = 1 To Ny
+                grey = If(high > low, CInt(255 * (f(i, j) - low) / (high - low)), 128)
+                picture.SetPixel(i - 1, j - 1, Color.FromArgb(grey, grey, grey))
+            Next
+        Next
+
+        Dim window As New ImageWindow()
+        window.BackgroundImage = picture
+        window.BackgroundImageLayout = ImageLayout.Stretch
+        window.Show()
     End Sub
 
     Private Sub btnOpen_Click(sender As Object, e As EventArgs) Handles btnOpen.Click

@@ -362,8 +362,8 @@ Module G2g
                 fw(mk) = p(ik, mk)
             Next
 
-            alpha1 = s(ik, 1)
-            alphan = s(ik, Ny)
+            alpha1 = 2.0 * s(ik, 1)
+            alphan = 2.0 * s(ik, Ny)
             Call derv1(alpha1, alphan, Ny)
 
             For mk = 1 To Ny

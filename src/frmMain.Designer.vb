@@ -23,6 +23,7 @@ Partial Class frmMain
         Me.btnHorizon = New System.Windows.Forms.Button()
         Me.btnBSpline = New System.Windows.Forms.Button()
         Me.btnSave = New System.Windows.Forms.Button()
+        Me.btnGrid2Grid = New System.Windows.Forms.Button()
         Me.chkHorizonValue = New System.Windows.Forms.CheckBox()
         Me.dlgOpen = New System.Windows.Forms.OpenFileDialog()
         Me.dlgSave = New System.Windows.Forms.SaveFileDialog()
@@ -67,13 +68,23 @@ Partial Class frmMain
         Me.btnSave.Text = "Save…"
         Me.btnSave.UseVisualStyleBackColor = True
         '
+        'btnGrid2Grid
+        '
+        Me.btnGrid2Grid.Enabled = False
+        Me.btnGrid2Grid.Location = New System.Drawing.Point(16, 144)
+        Me.btnGrid2Grid.Name = "btnGrid2Grid"
+        Me.btnGrid2Grid.Size = New System.Drawing.Size(120, 23)
+        Me.btnGrid2Grid.TabIndex = 4
+        Me.btnGrid2Grid.Text = "Grid to grid"
+        Me.btnGrid2Grid.UseVisualStyleBackColor = True
+        '
         'chkHorizonValue
         '
         Me.chkHorizonValue.AutoSize = True
-        Me.chkHorizonValue.Location = New System.Drawing.Point(16, 144)
+        Me.chkHorizonValue.Location = New System.Drawing.Point(16, 176)
         Me.chkHorizonValue.Name = "chkHorizonValue"
         Me.chkHorizonValue.Size = New System.Drawing.Size(130, 16)
-        Me.chkHorizonValue.TabIndex = 4
+        Me.chkHorizonValue.TabIndex = 5
         Me.chkHorizonValue.Text = "Show horizon check"
         Me.chkHorizonValue.UseVisualStyleBackColor = True
         '
@@ -81,8 +92,9 @@ Partial Class frmMain
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 12.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.ClientSize = New System.Drawing.Size(160, 176)
+        Me.ClientSize = New System.Drawing.Size(160, 208)
         Me.Controls.Add(Me.chkHorizonValue)
+        Me.Controls.Add(Me.btnGrid2Grid)
         Me.Controls.Add(Me.btnSave)
         Me.Controls.Add(Me.btnBSpline)
         Me.Controls.Add(Me.btnHorizon)
@@ -97,6 +109,7 @@ End Sub
     Friend WithEvents btnHorizon As System.Windows.Forms.Button
     Friend WithEvents btnBSpline As System.Windows.Forms.Button
     Friend WithEvents btnSave As System.Windows.Forms.Button
+    Friend WithEvents btnGrid2Grid As System.Windows.Forms.Button
     Friend WithEvents chkHorizonValue As System.Windows.Forms.CheckBox
     Friend WithEvents dlgOpen As System.Windows.Forms.OpenFileDialog
     Friend WithEvents dlgSave As System.Windows.Forms.SaveFileDialog

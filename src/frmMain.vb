@@ -12,8 +12,11 @@ Public Class frmMain
     Private Xh(), Yh(), Zh(), Xd(), Yd(), Dfdx(), Dfdy() As Double
     Private Lm() As Integer
 
-    ' The current surface: node (i, j) lies at Xmin + (i - 1) * Dx, Ymin + (j - 1) * Dy.
+    ' The current surface: node (i, j) lies at SurfaceXmin + (i - 1) * SurfaceDx,
+    ' SurfaceYmin + (j - 1) * SurfaceDy.
     Private f(,) As Double
+    Private SurfaceNx, SurfaceNy As Long
+    Private SurfaceXmin, SurfaceYmin, SurfaceDx, SurfaceDy As Double
 
     ''' <summary>
     ''' Reads a data file: numbers separated by white space, with a decimal point.
@@ -50,17 +53,19 @@ Public Class frmMain
     Friend Sub SaveSurface(ByVal path As String)
         Dim i, j As Long
         Using writer As New StreamWriter(path)
-            For j = 1 To Ny
-                For i = 1 To Nx
-                    writer.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}", Xmin + (i - 1) * Dx, Ymin + (j - 1) * Dy, f(i, j)))
+            For j = 1 To SurfaceNy
+                For i = 1 To SurfaceNx
+                    writer.WriteLine(String.Format(CultureInfo.InvariantCulture, "{0} {1} {2}", SurfaceXmin + (i - 1) * SurfaceDx, SurfaceYmin + (j - 1) * SurfaceDy, f(i, j)))
                 Next
             Next
         End Using
     End Sub
 
-    Private Sub SetSurface(ByVal g(,) As Double)
+    Private Sub SetSurface(ByVal g(,) As Double, ByVal Nx As Long, ByVal Ny As Long, ByVal Xmin As Double, ByVal Ymin As Double, ByVal Dx As Double, ByVal Dy As Double)
         f = g
+        SurfaceNx = Nx : SurfaceNy = Ny : SurfaceXmin = Xmin : SurfaceYmin = Ymin : SurfaceDx = Dx : SurfaceDy = Dy
         btnSave.Enabled = True
+        btnGrid2Grid.Enabled = True
         ShowSurface()
     End Sub
 
@@ -73,16 +78,16 @@ Public Class frmMain
         Dim grey As Integer
         Dim low As Double = Double.MaxValue
         Dim high As Double = Double.MinValue
-        For i = 1 To Nx
-            For j = 1 To Ny
+        For i = 1 To SurfaceNx
+            For j = 1 To SurfaceNy
                 low = Math.Min(low, f(i, j))
                 high = Math.Max(high, f(i, j))
             Next
         Next
 
-        Dim picture As New Bitmap(CInt(Nx), CInt(Ny))
-        For i = 1 To Nx
-            For j = 1 To Ny
+        Dim picture As New Bitmap(CInt(SurfaceNx), CInt(SurfaceNy))
+        For i = 1 To SurfaceNx
+            For j = 1 To SurfaceNy
                 grey = If(high > low, CInt(255 * (f(i, j) - low) / (high - low)), 128)
                 picture.SetPixel(i - 1, j - 1, Color.FromArgb(grey, grey, grey))
             Next
@@ -101,13 +106,32 @@ Public Class frmMain
     Private Sub btnHorizon_Click(sender As Object, e As EventArgs) Handles btnHorizon.Click
         Dim g(Nx, Ny) As Double
         Horizon.Optimals(g, Nx, Ny, Xmin, Ymin, Dx, Dy, Xh, Yh, Zh, Lm, Nh, Xd, Yd, Dfdx, Dfdy, Nd, Pm1, Pm2, Gamma, AlphaMin, AlphaMax, Nitr)
-        SetSurface(g)
+        SetSurface(g, Nx, Ny, Xmin, Ymin, Dx, Dy)
     End Sub
 
     Private Sub btnBSpline_Click(sender As Object, e As EventArgs) Handles btnBSpline.Click
         Dim g(Nx, Ny) As Double
         BSHorizon.solve(g, mx, my, Nx, Ny, Xmin, Ymin, Xmin + (Nx - 1) * Dx, Ymin + (Ny - 1) * Dy, Dx, Dy, Xh, Yh, Zh, Lm, Nh, Xd, Yd, Dfdx, Dfdy, Nd, Pm1, Pm2, Gamma, AlphaMin, AlphaMax, Nitr)
-        SetSurface(g)
+        SetSurface(g, Nx, Ny, Xmin, Ymin, Dx, Dy)
+    End Sub
+
+    ''' <summary>
+    ''' Resamples the current surface onto the data file's output grid, which becomes the current
+    ''' surface. Grid2Grid reads Xg(Nx + 1) and Yg(Ny + 1), so both are one node longer.
+    ''' </summary>
+    Private Sub btnGrid2Grid_Click(sender As Object, e As EventArgs) Handles btnGrid2Grid.Click
+        Dim Xg(SurfaceNx + 1), Yg(SurfaceNy + 1) As Double
+        Dim gd(,) As Double = Nothing
+        Dim ImR(,), ImG(,), ImB(,) As Integer
+        Dim k As Long
+        For k = 1 To SurfaceNx + 1
+            Xg(k) = SurfaceXmin + (k - 1) * SurfaceDx
+        Next
+        For k = 1 To SurfaceNy + 1
+            Yg(k) = SurfaceYmin + (k - 1) * SurfaceDy
+        Next
+        G2g.Grid2Grid(SurfaceNx, SurfaceNy, NxG, NyG, SurfaceXmin, SurfaceYmin, XminG, YminG, SurfaceDx, SurfaceDy, DxG, DyG, Xg, Yg, gd, f, ImR, ImG, ImB)
+        SetSurface(gd, NxG, NyG, XminG, YminG, DxG, DyG)
     End Sub
 
     Private Sub btnSave_Click(sender As Object, e As EventArgs) Handles btnSave.Click

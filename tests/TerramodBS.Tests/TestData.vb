@@ -33,13 +33,15 @@ Friend Module TestData
     End Function
 
     ''' <summary>
-    ''' Reads the data file into the form, clicks the job's button, saves the surface and returns
-    ''' the saved lines as X, Y, Z.
+    ''' Reads the data file into the form, clicks the jobs' buttons in turn, saves the surface and
+    ''' returns the saved lines as X, Y, Z.
     ''' </summary>
-    Friend Function RunJob(ByVal form As frmMain, ByVal dataPath As String, ByVal job As Func(Of frmMain, Button)) As List(Of Double())
+    Friend Function RunJob(ByVal form As frmMain, ByVal dataPath As String, ByVal ParamArray jobs() As Func(Of frmMain, Button)) As List(Of Double())
         form.Show()
         form.ReadData(dataPath)
-        job(form).PerformClick()
+        For Each job In jobs
+            job(form).PerformClick()
+        Next
         Dim saved As String = System.IO.Path.GetTempFileName()
         form.SaveSurface(saved)
         Return File.ReadAllLines(saved).Select(Function(line) line.Split(" "c).Select(Function(w) Double.Parse(w, CultureInfo.InvariantCulture)).ToArray()).ToList()

@@ -122,7 +122,7 @@ Public Class frmMain
     Private Sub btnGrid2Grid_Click(sender As Object, e As EventArgs) Handles btnGrid2Grid.Click
         Dim Xg(SurfaceNx + 1), Yg(SurfaceNy + 1) As Double
         Dim gd(,) As Double = Nothing
-        Dim ImR(,), ImG(,), ImB(,) As Integer
+        Dim ImR(,) As Integer = Nothing, ImG(,) As Integer = Nothing, ImB(,) As Integer = Nothing
         Dim k As Long
         For k = 1 To SurfaceNx + 1
             Xg(k) = SurfaceXmin + (k - 1) * SurfaceDx

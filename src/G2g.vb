@@ -225,14 +225,15 @@ Module G2g
         '           ESTREMO SUPERIORE
         Dim c, d As Long
 
-        d = NxyG
+        d = NxyG - 1
         For c = 2 To d Step 1
             If Xi < Xg(c) Then
                 Exit For
             End If
         Next
-        ' Gives the interval with Xg(i1) <= Xi < Xg(i1+1). It is 1 for any Xi below Xg(2) and NxyG
-        ' at or past the last node. With Xg = 0, 10, 20, 30 and Xi = 15 the result is 2.
+        ' Gives the interval with Xg(i1) <= Xi < Xg(i1+1). It is 1 for any Xi below Xg(2) and
+        ' NxyG - 1, the last interval, at or past Xg(NxyG - 1). With Xg = 0, 10, 20, 30 and Xi = 15
+        ' the result is 2.
         i1 = c - 1
     End Sub
 
@@ -240,7 +241,7 @@ Module G2g
         Dim c, d As Long
 
         ' Cerca l'indice
-        d = NxyG
+        d = NxyG - 1
         For c = 2 To d Step 1
             If Yi < Yg(c) Then
                 Exit For

@@ -117,17 +117,17 @@ Public Class frmMain
 
     ''' <summary>
     ''' Resamples the current surface onto the data file's output grid, which becomes the current
-    ''' surface. Grid2Grid reads Xg(Nx + 1) and Yg(Ny + 1), so both are one node longer.
+    ''' surface.
     ''' </summary>
     Private Sub btnGrid2Grid_Click(sender As Object, e As EventArgs) Handles btnGrid2Grid.Click
-        Dim Xg(SurfaceNx + 1), Yg(SurfaceNy + 1) As Double
+        Dim Xg(SurfaceNx), Yg(SurfaceNy) As Double
         Dim gd(,) As Double = Nothing
         Dim ImR(,) As Integer = Nothing, ImG(,) As Integer = Nothing, ImB(,) As Integer = Nothing
         Dim k As Long
-        For k = 1 To SurfaceNx + 1
+        For k = 1 To SurfaceNx
             Xg(k) = SurfaceXmin + (k - 1) * SurfaceDx
         Next
-        For k = 1 To SurfaceNy + 1
+        For k = 1 To SurfaceNy
             Yg(k) = SurfaceYmin + (k - 1) * SurfaceDy
         Next
         G2g.Grid2Grid(SurfaceNx, SurfaceNy, NxG, NyG, SurfaceXmin, SurfaceYmin, XminG, YminG, SurfaceDx, SurfaceDy, DxG, DyG, Xg, Yg, gd, f, ImR, ImG, ImB)

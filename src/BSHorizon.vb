@@ -237,7 +237,7 @@ Module BSHorizon
 
     End Sub
 
-    Private Sub setbAd(mx As Integer, my As Integer, Xd() As Double, Yd() As Double, Dfdx() As Double, Dfdy() As Double, Nd As Long, Xmin As Double, Xmax As Double, Ymin As Double, Ymax As Double, Alp As Double, Gam As Double, Nddt As Long)
+    Private Sub setbAd(mx As Integer, my As Integer, Xd() As Double, Yd() As Double, Dfdx() As Double, Dfdy() As Double, Nd As Long, Xmin As Double, Xmax As Double, Ymin As Double, Ymax As Double, Alp As Double, Gam As Double, ByRef Nddt As Long)
 
         '// Bspline coefficients and spline coefficients of gradient roughness matrices
         'declare variables
@@ -598,7 +598,7 @@ Module BSHorizon
         Next
     End Sub
 
-    Private Sub Rhvalue(mx As Integer, my As Integer, Xh() As Double, Yh() As Double, Zh() As Double, Lm() As Integer, Nh As Long, Xmin As Double, Xmax As Double, Ymin As Double, Ymax As Double, Nhdt As Long, QRh As Double, QRhav As Double)
+    Private Sub Rhvalue(mx As Integer, my As Integer, Xh() As Double, Yh() As Double, Zh() As Double, Lm() As Integer, Nh As Long, Xmin As Double, Xmax As Double, Ymin As Double, Ymax As Double, Nhdt As Long, ByRef QRh As Double, ByRef QRhav As Double)
 
         '// roughness and average misfit measure to  horizons and surface
         'declare variables
@@ -650,7 +650,7 @@ Module BSHorizon
 
     End Sub
 
-    Private Sub Rdvalue(mx As Integer, my As Integer, xd() As Double, yd() As Double, dfdx() As Double, dfdy() As Double, nd As Long, xmin As Double, xmax As Double, ymin As Double, ymax As Double, nddt As Long, QRd As Double, QRdav As Double)
+    Private Sub Rdvalue(mx As Integer, my As Integer, xd() As Double, yd() As Double, dfdx() As Double, dfdy() As Double, nd As Long, xmin As Double, xmax As Double, ymin As Double, ymax As Double, nddt As Long, ByRef QRd As Double, ByRef QRdav As Double)
 
         '// this is a pretty self-explaining subroutine: all values are calculated right here...
         Dim bspx(4) As Double, bspxx(4) As Double, bspy(4) As Double, bspyy(4) As Double
@@ -710,7 +710,7 @@ Module BSHorizon
     ''' Evaluates c^T J c with the same scaling as setJ, but pm1 and pm2 are applied only at the
     ''' end.
     ''' </summary>
-    Private Sub Jvalue(mx As Integer, my As Integer, pm1 As Double, pm2 As Double, QJx As Double, QJy As Double, QJxx As Double, QJxy As Double, QJyy As Double, QJ1 As Double, QJ2 As Double, QJ As Double) 'Double
+    Private Sub Jvalue(mx As Integer, my As Integer, pm1 As Double, pm2 As Double, ByRef QJx As Double, ByRef QJy As Double, ByRef QJxx As Double, ByRef QJxy As Double, ByRef QJyy As Double, ByRef QJ1 As Double, ByRef QJ2 As Double, ByRef QJ As Double) 'Double
         '''# Calculate roughness measure
         'Declare variables
         Dim dj1, dj2, dj3, dj4, dj5 As Double

@@ -956,7 +956,8 @@ MNDT:
             Call Jvalue(f, Nx, Ny, Dx, Dy, Qj1, Qj2)
             Call Rhvalue(f, Nx, Ny, Dx, Dy, Xmin, Ymin, Xh, Yh, Zh, Lm, Nh, NhTmp, Qhres)
 
-            Qhrn = Qhres / NhTmp
+            Qhrn = 0.0
+            If NhTmp <> 0 Then Qhrn = Qhres / NhTmp
             Qhav = Math.Sqrt(Qhrn)
 
             Qdrn = 0.0

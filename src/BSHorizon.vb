@@ -9,24 +9,23 @@ Module BSHorizon
     Public Sub solve(ByRef f(,) As Double, mx As Integer, my As Integer, Nx As Long, Ny As Long, Xmin As Double, Ymin As Double, Xmax As Double, Ymax As Double, Dx As Double, Dy As Double, Xh() As Double, Yh() As Double, Zh() As Double, Lm() As Integer, Nh As Long, Xd() As Double, Yd() As Double, Dfdx() As Double, Dfdy() As Double, Nd As Long, Pm1 As Double, Pm2 As Double, Gam As Double, AlpMin As Double, AlpMax As Double, Nitr As Long)
 
         'declare variables
-        Dim Rh As Double, Rd As Double
-        Dim Rhav As Double, Rdav As Double
-        Dim Jx As Double, Jy As Double, Jxx As Double, Jxy As Double, Jyy As Double, J1 As Double, Jsum As Double, J As Double
+        Dim Rh As Double
+        Dim Jsum As Double
         Dim QRh As Double, QRhav As Double, QRd As Double, QRdav As Double
         Dim QJx As Double, QJy As Double
         Dim QJxx As Double, QJxy As Double, QJyy As Double
         Dim QJ1 As Double, QJ2 As Double, QJ As Double
-        Dim bspx(4) As Double, bspy(4) As Double, bspx1(4) As Double, bspy1(4) As Double
+        Dim bspx(4) As Double, bspy(4) As Double
         Dim i2, j2 As Int64
         Static k, k1, itr As Int64
         Dim l, k2 As Int64, ntot As Integer, s As Long
-        Dim Xi, Yj As Double, Rh2, Rd2 As Double, g, alpha As Double
+        Dim Xi, Yj As Double, Rh2 As Double, alpha As Double
 
         '// count neighbourhood data points
         Dim Nhdt As Long
         Dim Nddt As Long
 
-        Dim Alp, Eln, Elc As Double
+        Dim Eln, Elc As Double
 
         '// define xvals and Yvals
         Dim Xvals(Nx), Yvals(Ny) As Double
@@ -172,7 +171,7 @@ Module BSHorizon
 
         '// Bspline coefficients and spline coefficients of roughness matrices
         Dim y, za, ib, ir, d, ia, ja, x, i, e As Long
-        Dim bspx(4) As Double, bspy(4) As Double, bspxx(4) As Double, bspyy(4) As Double
+        Dim bspx(4) As Double, bspy(4) As Double
         Dim xi, yj, iexcl, bh, cvr As Double
 
         '// calculate lengths of neighbourhood

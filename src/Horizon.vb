@@ -1,7 +1,6 @@
 Module Horizon
 
     Dim IFLG As Integer
-    Private i_checker As Integer
 
     Private A(,) As Double
     Private B() As Double
@@ -243,7 +242,6 @@ M14:    Next k
         ' The weight is shared among the in-grid points counted before the limit check, so
         ' dropping limits does not change it.
         AWt = AlphaH / Nhdt
-        i_checker = 1
         For k = 1 To Nh     'Selezione punto
 
             Call Gridij(Xh(k), Yh(k), i, j, Ci, Cj, iss, jss, Nx, Ny, Xmin, Ymin, Dx, Dy)
@@ -878,8 +876,6 @@ MNDT:
 
         Dim Qj1 As Double
         Dim Qj2 As Double
-        Dim Fl1 As Double
-        Dim Fl2 As Double
         Dim Qhres As Double
         Dim Qdres As Double
         Dim Qhrn As Double

@@ -172,7 +172,7 @@ Module BSHorizon
         '// Bspline coefficients and spline coefficients of roughness matrices
         Dim y, za, ib, ir, d, ia, ja, x, i, e As Long
         Dim bspx(4) As Double, bspy(4) As Double
-        Dim xi, yj, iexcl, bh, cvr As Double
+        Dim xi, yj, h, bh, h2 As Double
 
         '// calculate lengths of neighbourhood
         nhdt = 0
@@ -198,20 +198,20 @@ Module BSHorizon
 
                 Call bspl(xi, Hx, 0, bspx)
                 Call bspl(yj, Hy, 0, bspy)
-                iexcl = 0
+                h = 0
                 For za = 0 To 3
                     For x = 0 To 3
                         ' Coefficients are stored row by row with stride mx + 3; cell (ia, ja)
                         ' uses the 4 x 4 block starting at ia + (ja - 1) * (mx + 3).
                         ib = ia + x + ((ja - 1) + za) * (mx + 3)
-                        iexcl = iexcl + c(ib) * bspx(4 - x) * bspy(4 - za)
+                        h = h + c(ib) * bspx(4 - x) * bspy(4 - za)
                     Next
                 Next
-                cvr = iexcl - zh(i)
+                h2 = h - zh(i)
                 ' A point with Lm = 0 is always fitted. A point with nonzero Lm is fitted only
                 ' while its current misfit is zero or of opposite sign to Lm. On the first pass c
                 ' is all zero, so the misfit is -zh(i).
-                If (lm(i) = 0 Or (cvr * lm(i)) <= 0) Then
+                If (lm(i) = 0 Or (h2 * lm(i)) <= 0) Then
                     For za = 0 To 3
                         For x = 0 To 3
                             ir = ia + x + ((ja - 1) + za) * (mx + 3)
@@ -357,13 +357,13 @@ Module BSHorizon
     ''' Adds w * ffix(a1) * ffiy(b1) to the pair between basis ia and basis ia + (a1 - 1) + (b1 - 1)
     ''' * (mx + 3).
     ''' </summary>
-    Private Sub setJtmp(mx As Integer, w As Double, ia As Long, i22 As Long, j22 As Long, ByRef ffix() As Double, ByRef ffiy() As Double)
+    Private Sub setJtmp(mx As Integer, w As Double, ia As Long, NSx As Long, NSy As Long, ByRef ffix() As Double, ByRef ffiy() As Double)
 
 
         Dim c1 As Double
         Static se, se1, se2, a1, b1 As Long
-        For b1 = 1 To j22
-            For a1 = 1 To i22
+        For b1 = 1 To NSy
+            For a1 = 1 To NSx
                 se = a1 + (b1 - 1) * (mx + 3)
                 c1 = w * ffix(a1) * ffiy(b1)
                 A(ia, se) = A(ia, se) + c1
@@ -759,22 +759,22 @@ Module BSHorizon
     ''' <summary>
     ''' Only one triangle is visited, so products between different coefficients count twice.
     ''' </summary>
-    Private Sub Jtmp(mx As Long, w As Double, i1 As Long, j1 As Long, i22 As Long, j22 As Long, ffix() As Double, ffiy() As Double, ByRef QJ As Double)
+    Private Sub Jtmp(mx As Long, w As Double, i1 As Long, j1 As Long, NSx As Long, NSy As Long, ffix() As Double, ffiy() As Double, ByRef QJ As Double)
 
-        Dim a1, b1, NewF, th, j2, I2 As Int64
+        Dim a1, b1, Nw, th, j2, I2 As Int64
         Dim C1 As Double
 
-        For b1 = 1 To j22
-            For a1 = 1 To i22
+        For b1 = 1 To NSy
+            For a1 = 1 To NSx
 
                 C1 = w * ffix(a1) * ffiy(b1)
-                NewF = i1 + ((j1 - 1) * (mx + 3))
+                Nw = i1 + ((j1 - 1) * (mx + 3))
                 I2 = i1 + a1 - 1 + ((j1 + b1 - 1 - 1) * (mx + 3))
 
-                If (NewF = I2) Then
-                    QJ = QJ + (c(NewF) * C1 * c(I2))
+                If (Nw = I2) Then
+                    QJ = QJ + (c(Nw) * C1 * c(I2))
                 Else
-                    QJ = QJ + ((c(NewF) * C1 * c(I2)) * 2)
+                    QJ = QJ + ((c(Nw) * C1 * c(I2)) * 2)
 
                     If (b1 <> 1) And (a1 <> 1) Then ' off-diagonal terms
                         j2 = i1 + a1 - 1 + ((j1 - 1) * (mx + 3))

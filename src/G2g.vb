@@ -217,7 +217,7 @@ Module G2g
     End Sub
 
 
-    Private Sub FLMTx(ByVal Xg() As Double, ByVal Xi As Double, ByRef i1 As Long, ByVal NxyG As Long)
+    Private Sub FLMTx(ByVal Xg() As Double, ByVal Xi As Double, ByRef i1 As Long, ByVal Nx As Long)
         ' SCOPO:    CERCA L'INDICE TRATTO DAL VETT. X,Y DI POSIZIONE DEL 
         '           PUNTO DEL GRIGLIATO (X,Y) PIU' PROSSIMO AL VETTORE (Xi,Yi);
         '           F.LMT RAPPRESENTA IL LIMITE INFERIORE DELL'INDICE DI GRIGLIA
@@ -225,23 +225,23 @@ Module G2g
         '           ESTREMO SUPERIORE
         Dim c, d As Long
 
-        d = NxyG - 1
+        d = Nx - 1
         For c = 2 To d Step 1
             If Xi < Xg(c) Then
                 Exit For
             End If
         Next
         ' Gives the interval with Xg(i1) <= Xi < Xg(i1+1). It is 1 for any Xi below Xg(2) and
-        ' NxyG - 1, the last interval, at or past Xg(NxyG - 1). With Xg = 0, 10, 20, 30 and Xi = 15
+        ' Nx - 1, the last interval, at or past Xg(Nx - 1). With Xg = 0, 10, 20, 30 and Xi = 15
         ' the result is 2.
         i1 = c - 1
     End Sub
 
-    Private Sub FLMTy(ByVal Yg() As Double, ByVal Yi As Double, ByRef j1 As Long, ByVal NxyG As Long)
+    Private Sub FLMTy(ByVal Yg() As Double, ByVal Yi As Double, ByRef j1 As Long, ByVal Ny As Long)
         Dim c, d As Long
 
         ' Cerca l'indice
-        d = NxyG - 1
+        d = Ny - 1
         For c = 2 To d Step 1
             If Yi < Yg(c) Then
                 Exit For

@@ -223,7 +223,7 @@ M14:    Next k
         Static k As Long
         Dim i As Long
         Dim j As Long
-        Dim Cfchck As Double
+        Dim Cfchk As Double
         Dim CfAx As Double
 
         Nhdt = 0            'Inizializzazione variabile
@@ -250,8 +250,8 @@ M14:    Next k
             End If
 
 ' Cfval9 also leaves the interpolation weights in C, which Block9 uses next.
-M13:        Call Cfval9(f, i, j, Ci, Cj, iss, jss, Cfchck)  'Interpolazione
-            CfAx = Cfchck - Zh(k)
+M13:        Call Cfval9(f, i, j, Ci, Cj, iss, jss, Cfchk)  'Interpolazione
+            CfAx = Cfchk - Zh(k)
 
             ' Lm(k) = 0 marks a plain elevation. A nonzero Lm makes the point a one-sided limit,
             ' dropped while the surface lies on its allowed side: Lm = 1 drops it when the surface
@@ -508,7 +508,7 @@ M12:    Next k
         Dim ax As Double
         Static j As Long
         Static i As Long
-        Dim FourH As Double
+        Dim CfAx As Double
 
         Call Cnull()
 
@@ -518,12 +518,12 @@ M12:    Next k
         C(3, 3) = 1.0 / (Dx * Dy)
 
         ax = 2.0 * Pm2 * Dx * Dy
-        FourH = 0.0
+        CfAx = 0.0
 
         For i = 1 To Nx - 1
             For j = 1 To Ny - 1
                 ' The last argument is the target value, which is zero for every smoothness term.
-                Call Block9(i, j, Nx, Ny, ax, FourH)
+                Call Block9(i, j, Nx, Ny, ax, CfAx)
             Next j
         Next i
 

@@ -243,7 +243,7 @@ Module BSHorizon
         Static i As Int64
         Dim ia, ja, j, l, m, k, k1, m1 As Int64
         Dim bspx(4) As Double, bspxx(4) As Double, bspy(4) As Double, bspyy(4) As Double
-        Dim xi, yj, yy, bh As Double
+        Dim xi, yj, bh As Double
 
         '// count neighbourhood data points
         Nddt = 0
@@ -256,10 +256,9 @@ Module BSHorizon
                 If (Xd(i) >= Xmin And Xd(i) <= Xmax And Yd(i) >= Ymin And Yd(i) <= Ymax) Then Nddt = Nddt + 1
             Next
 
-            yy = Alp * Gam
             ' The slope term carries Gam on top of alpha, so Gam sets its weight relative to the
             ' depth data.
-            bh = yy / Nddt
+            bh = Alp * Gam / Nddt
 
             For i = 1 To Nd
                 If (Xd(i) >= Xmin And Xd(i) <= Xmax And Yd(i) >= Ymin And Yd(i) <= Ymax) Then
@@ -317,8 +316,8 @@ Module BSHorizon
         ' brings 1 / Hx and the area brings Hx * Hy, e.g. the second x-derivative gives Hx * Hy /
         ' Hx ^ 4 = Hy / Hx ^ 3. pm1 weights the slope terms and pm2 the curvature terms; the
         ' factor 2 on the mixed term matches 2 * QJxy in Jvalue.
-        dj1 = pm1 * (Hy / Hx) / CDbl(mx * my)
-        dj2 = pm1 * (Hx / Hy) / CDbl(mx * my)
+        dj1 = pm1 * (Hy / Hx) / (mx * my)
+        dj2 = pm1 * (Hx / Hy) / (mx * my)
         dj3 = pm2 * Hy / Hx ^ 3
         dj4 = 2 * pm2 / (Hx * Hy)
         dj5 = pm2 * Hx / (Hy ^ 3)
@@ -718,8 +717,8 @@ Module BSHorizon
 
         'Instantiate variables
 
-        dj1 = (Hy / Hx) / CDbl(mx * my)
-        dj2 = (Hx / Hy) / CDbl(mx * my)
+        dj1 = (Hy / Hx) / (mx * my)
+        dj2 = (Hx / Hy) / (mx * my)
         dj3 = Hy / Hx ^ 3
         dj4 = 1 / (Hx * Hy)
         dj5 = Hx / Hy ^ 3

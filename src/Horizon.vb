@@ -865,7 +865,6 @@ MNDT:
 
         Dim Nb As Long
         Dim N1 As Long
-        Dim M As Long
 
         Dim Mult As Double
         Dim DvAlpha2 As Double
@@ -898,7 +897,6 @@ MNDT:
         ' The band spans nodes two columns and two rows apart, which gives 2*Ny+2 super-diagonals.
         ' For example, Nx = 10 and Ny = 5 give 50 unknowns and 12 super-diagonals.
         N1 = 2L * Ny + 2
-        M = Nb
 
         IFLG = 3
         IndxH = 0
@@ -926,7 +924,7 @@ MNDT:
         Static q As Long
         For q = 1 To Nitr
 
-            DviAlpha = AlphaMin * Mult ^ (CDbl(q) - 1.0)
+            DviAlpha = AlphaMin * Mult ^ (q - 1.0)
             ' The slope weight scales with the point weight, so their ratio stays at GammaH.
             BetaH = DviAlpha * GammaH
 
@@ -937,7 +935,7 @@ MNDT:
             ' If SetMat finds too few usable points or the factorization fails, f keeps the values
             ' from the last completed pass.
             If IFLG = 1 Then Exit Sub
-            Call Bcholeski(N1, M)
+            Call Bcholeski(N1, Nb)
             If IFLG = 2 Then Exit Sub
 
             ' B holds the solution, and unknown Ny*(i-1)+j maps back to node (i, j). The new f

@@ -242,7 +242,7 @@ Module BSHorizon
         'declare variables
         Static i As Int64
         Dim ia, ja, j, l, m, k, k1, m1 As Int64
-        Dim bspx(4) As Double, bspxx(4) As Double, bspy(4) As Double, bspyy(4) As Double
+        Dim bspx(4) As Double, bspx1(4) As Double, bspy(4) As Double, bspy1(4) As Double
         Dim xi, yj, bh As Double
 
         '// count neighbourhood data points
@@ -272,9 +272,9 @@ Module BSHorizon
                     yj = ((Yd(i) - Ymin) / Hy) - (ja - 1)
 
                     Call bspl(xi, Hx, 0, bspx)
-                    Call bspl(xi, Hx, 1, bspxx)
+                    Call bspl(xi, Hx, 1, bspx1)
                     Call bspl(yj, Hy, 0, bspy)
-                    Call bspl(yj, Hy, 1, bspyy)
+                    Call bspl(yj, Hy, 1, bspy1)
 
                     For l = 0 To 3
                         For j = 0 To 3
@@ -282,13 +282,13 @@ Module BSHorizon
                             ' An x-slope reading couples the x-derivative basis with the y-value
                             ' basis, and a y-slope reading the reverse; both feed the same normal
                             ' equations.
-                            B(m) = B(m) + (bh * bspxx(4 - j) * bspy(4 - l) * Dfdx(i)) + (bh * bspx(4 - j) * bspyy(4 - l) * Dfdy(i))
+                            B(m) = B(m) + (bh * bspx1(4 - j) * bspy(4 - l) * Dfdx(i)) + (bh * bspx(4 - j) * bspy1(4 - l) * Dfdy(i))
                             For k1 = 0 To 3
                                 For k = 0 To 3
                                     m1 = k - j + 1 + (k1 - l) * (mx + 3)
                                     If m1 > 0 Then
                                         '// merge both forumulae into one (add the x parts)
-                                        A(m, m1) = A(m, m1) + (bh * bspxx(4 - j) * bspy(4 - l) * bspxx(4 - k) * bspy(4 - k1)) + (bh * bspx(4 - j) * bspyy(4 - l) * bspx(4 - k) * bspyy(4 - k1))
+                                        A(m, m1) = A(m, m1) + (bh * bspx1(4 - j) * bspy(4 - l) * bspx1(4 - k) * bspy(4 - k1)) + (bh * bspx(4 - j) * bspy1(4 - l) * bspx(4 - k) * bspy1(4 - k1))
                                     End If
                                 Next
                             Next
@@ -651,7 +651,7 @@ Module BSHorizon
     Private Sub Rdvalue(mx As Integer, my As Integer, xd() As Double, yd() As Double, dfdx() As Double, dfdy() As Double, nd As Long, xmin As Double, xmax As Double, ymin As Double, ymax As Double, nddt As Long, ByRef QRd As Double, ByRef QRdav As Double)
 
         '// this is a pretty self-explaining subroutine: all values are calculated right here...
-        Dim bspx(4) As Double, bspxx(4) As Double, bspy(4) As Double, bspyy(4) As Double
+        Dim bspx(4) As Double, bspx1(4) As Double, bspy(4) As Double, bspy1(4) As Double
         Dim Im, i1, j1, ib, ia, ja As Int64
         Dim xi, yj As Double
 
@@ -676,16 +676,16 @@ Module BSHorizon
                     yj = ((Yd(Im) - Ymin) / Hy) - (ja - 1)
 
                     Call bspl(xi, Hx, 0, bspx)
-                    Call bspl(xi, Hx, 1, bspxx)
+                    Call bspl(xi, Hx, 1, bspx1)
                     Call bspl(yj, Hy, 0, bspy)
-                    Call bspl(yj, Hy, 1, bspyy)
+                    Call bspl(yj, Hy, 1, bspy1)
 
                     rd1 = 0 : rd2 = 0
                     For j1 = 0 To 3
                         For i1 = 0 To 3
                             ib = ia + i1 + ((ja - 1) + j1) * (mx + 3)
-                            rd1 = rd1 + (c(ib) * bspxx(4 - i1) * bspy(4 - j1))
-                            rd2 = rd2 + (c(ib) * bspx(4 - i1) * bspyy(4 - j1))
+                            rd1 = rd1 + (c(ib) * bspx1(4 - i1) * bspy(4 - j1))
+                            rd2 = rd2 + (c(ib) * bspx(4 - i1) * bspy1(4 - j1))
                         Next
                     Next
                     errdx = rd1 - Dfdx(Im)
@@ -712,7 +712,7 @@ Module BSHorizon
         '''# Calculate roughness measure
         'Declare variables
         Dim dj1, dj2, dj3, dj4, dj5 As Double
-        Dim bspx(4), bspy(4), bspxx(4), bspx1(4), bspy1(4), bspyy(4) As Double
+        Dim ffix(4), ffiy(4), ffixx(4), ffix1(4), ffiy1(4), ffiyy(4) As Double
         Dim i, j, NSx, NSy As Long
 
         'Instantiate variables
@@ -731,21 +731,21 @@ Module BSHorizon
         QJyy = 0
 
         For j = 1 To my + 3
-            Call integral(my, 0, j, bspy)
-            Call integral(my, 1, j, bspy1)
-            Call integral(my, 2, j, bspyy)
+            Call integral(my, 0, j, ffiy)
+            Call integral(my, 1, j, ffiy1)
+            Call integral(my, 2, j, ffiyy)
             NSy = 4 : If j >= my + 1 Then NSy = my + 4 - j
 
             For i = 1 To mx + 3
-                Call integral(mx, 0, i, bspx)
-                Call integral(mx, 1, i, bspx1)
-                Call integral(mx, 2, i, bspxx)
+                Call integral(mx, 0, i, ffix)
+                Call integral(mx, 1, i, ffix1)
+                Call integral(mx, 2, i, ffixx)
                 NSx = 4 : If i >= mx + 1 Then NSx = mx + 4 - i
-                Call Jtmp(mx, dj1, i, j, NSx, NSy, bspx1, bspy, QJx)
-                Call Jtmp(mx, dj2, i, j, NSx, NSy, bspx, bspy1, QJy)
-                Call Jtmp(mx, dj3, i, j, NSx, NSy, bspxx, bspy, QJxx)
-                Call Jtmp(mx, dj4, i, j, NSx, NSy, bspx1, bspy1, QJxy)
-                Call Jtmp(mx, dj5, i, j, NSx, NSy, bspx, bspyy, QJyy)
+                Call Jtmp(mx, dj1, i, j, NSx, NSy, ffix1, ffiy, QJx)
+                Call Jtmp(mx, dj2, i, j, NSx, NSy, ffix, ffiy1, QJy)
+                Call Jtmp(mx, dj3, i, j, NSx, NSy, ffixx, ffiy, QJxx)
+                Call Jtmp(mx, dj4, i, j, NSx, NSy, ffix1, ffiy1, QJxy)
+                Call Jtmp(mx, dj5, i, j, NSx, NSy, ffix, ffiyy, QJyy)
             Next
         Next
 

@@ -435,7 +435,7 @@ M12:    Next k
         Dim CfAx As Double
         Static j As Long
         Static i As Long
-        Dim FourH As Double
+        Dim Wt As Double
         Dim WY As Double
 
         Call Cnull()
@@ -453,9 +453,9 @@ M12:    Next k
             If j = 1 Or j = Ny Then
                 WY = 0.5
             End If
-            FourH = WtF * WY
+            Wt = WtF * WY
             For i = 1 To Nx - 1
-                Call Block9(i, j, Nx, Ny, FourH, CfAx)
+                Call Block9(i, j, Nx, Ny, Wt, CfAx)
             Next i
         Next j
 
@@ -467,10 +467,10 @@ M12:    Next k
                     ByVal Dy As Double,
                     ByVal Pm2 As Double)
 
-        Dim ax As Double
+        Dim WtF As Double
         Static j As Long
         Static i As Long
-        Dim FourH As Double
+        Dim Wt As Double
         Dim CfAx As Double
         Dim WX As Double
         Dim WY As Double
@@ -481,7 +481,7 @@ M12:    Next k
         C(2, 2) = -2.0 / Dx ^ 2
         C(3, 2) = 1.0 / Dx ^ 2
 
-        ax = Pm2 * Dx * Dy
+        WtF = Pm2 * Dx * Dy
         CfAx = 0.0
 
         For j = 1 To Ny
@@ -493,8 +493,8 @@ M12:    Next k
                 ' keep the total x weight at Nx-1. For example, with Nx = 5 the weights are 1.5 +
                 ' 1 + 1.5 = 4.
                 If i = 2 Or i = Nx - 1 Then WX = 1.5
-                FourH = ax * WX * WY    'area
-                Call Block9(i, j, Nx, Ny, FourH, CfAx)
+                Wt = WtF * WX * WY    'area
+                Call Block9(i, j, Nx, Ny, Wt, CfAx)
             Next i
         Next j
     End Sub
@@ -505,7 +505,7 @@ M12:    Next k
                     ByVal Dy As Double,
                     ByVal Pm2 As Double)
 
-        Dim ax As Double
+        Dim WtF As Double
         Static j As Long
         Static i As Long
         Dim CfAx As Double
@@ -517,13 +517,13 @@ M12:    Next k
         C(3, 2) = -1.0 / (Dx * Dy)
         C(3, 3) = 1.0 / (Dx * Dy)
 
-        ax = 2.0 * Pm2 * Dx * Dy
+        WtF = 2.0 * Pm2 * Dx * Dy
         CfAx = 0.0
 
         For i = 1 To Nx - 1
             For j = 1 To Ny - 1
                 ' The last argument is the target value, which is zero for every smoothness term.
-                Call Block9(i, j, Nx, Ny, ax, CfAx)
+                Call Block9(i, j, Nx, Ny, WtF, CfAx)
             Next j
         Next i
 
@@ -539,7 +539,7 @@ M12:    Next k
         Dim CfAx As Double
         Static j As Long
         Static i As Long
-        Dim FourH As Double
+        Dim Wt As Double
         Dim WX As Double
 
         Call Cnull()
@@ -555,9 +555,9 @@ M12:    Next k
             If i = 1 Or i = Nx Then
                 WX = 0.5
             End If
-            FourH = WtF * WX
+            Wt = WtF * WX
             For j = 1 To Ny - 1
-                Call Block9(i, j, Nx, Ny, FourH, CfAx)
+                Call Block9(i, j, Nx, Ny, Wt, CfAx)
             Next j
         Next i
 
@@ -569,10 +569,10 @@ M12:    Next k
                     ByVal Dy As Double,
                     ByVal Pm2 As Double)
 
-        Dim ax As Double
+        Dim WtF As Double
         Static j As Long
         Static i As Long
-        Dim FourH As Double
+        Dim Wt As Double
         Dim CfAx As Double
         Dim WX As Double
         Dim WY As Double
@@ -583,7 +583,7 @@ M12:    Next k
         C(2, 2) = -2 / Dy ^ 2
         C(2, 3) = 1 / Dy ^ 2
 
-        ax = Pm2 * Dx * Dy
+        WtF = Pm2 * Dx * Dy
         CfAx = 0.0
 
         For i = 1 To Nx
@@ -592,8 +592,8 @@ M12:    Next k
             For j = 2 To Ny - 1
                 WY = 1.0
                 If j = 2 Or j = Ny - 1 Then WY = 1.5
-                FourH = ax * WX * WY
-                Call Block9(i, j, Nx, Ny, FourH, CfAx)
+                Wt = WtF * WX * WY
+                Call Block9(i, j, Nx, Ny, Wt, CfAx)
             Next
         Next
 
